@@ -15,7 +15,7 @@ Module Example
         End If
         Try
             Dim manager As New BrabeLorDatabaseManager()
-            Console.WriteLine(manager.GetAttributes("EViews13 2023-05-01"))
+            manager.GetAttributes("EViews13 2023-05-01")
             manager.SetPreferences(If(File.Exists(prefsFile), File.ReadAllText(prefsFile), ""))
             Dim db As EViewsEdx.IDatabase = manager.OpenDb("BrabeLor", EViewsEdx.OpenCreateMode.Open, EViewsEdx.ReadWriteMode.Read, args(0), args(1), args(2))
             Dim attr As Object = Nothing
@@ -49,7 +49,7 @@ Module Example
             End Select
             Return 0
         Catch ex As COMException
-            Console.WriteLine(ex.Message.Trim())
+            Console.WriteLine(ex.Message.Trim().Replace(vbCr, Environment.NewLine))
             Return 1
         End Try
     End Function

@@ -399,7 +399,7 @@ Redo:
             If gExtendedArray.Length > 0 Then
                 LogToFile(ROUTINE, "Merging extended attributes for " & objectId)
                 ' create two-dimmensional array to hold attributes and extendeds
-                ReDim astrInfo(attr.Length + gExtendedArray.Length - 1, 1)
+                ReDim astrInfo(attr.GetLength(0) + gExtendedArray.GetLength(0) - 1, 1)
 
                 Array.Copy(attr, astrInfo, attr.Length)         ' copy attributes
                 Array.Copy(gExtendedArray, 0, astrInfo, attr.Length, gExtendedArray.Length)  ' copy extendeds
