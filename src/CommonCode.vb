@@ -314,13 +314,13 @@ Module CommonCode
         Logtofile(sProcedure, "Entry")
 
         If gFragment <> "" Then
-            ' "&mnemonicList=" is 14 characters, so Mid from 15 starts at the value. Splitting an
-            ' empty string yields one empty element, never an empty array.
-            gretCodes = Mid(GetQueryParam("mnemonicList", gFragment), 15).Split(","c)
+            ' "&mnemonicList=" is 14 characters, so Mid from 15 starts at the value. An empty list
+            ' gives no codes; splitting an empty string yields one empty element otherwise.
+            gretCodes = Mid(GetQueryParam("mnemonicList", gFragment), 15).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
             gretCategories = Mid(GetQueryParam("categoryList", gFragment), 15).Split(","c)
             ' GetQueryParam returns the whole match with its leading "&name=", so Mid skips a
             ' fixed prefix length.
-            gretRejected = Mid(GetQueryParam("disallowedItems", gFragment), 19).Split(","c)
+            gretRejected = Mid(GetQueryParam("disallowedItems", gFragment), 18).Split(","c)
             ' Only the last returned category is remembered. It must be one of the gSeriesCategory
             ' values, otherwise First throws.
             If gretCategories(UBound(gretCategories)).Length > 0 Then
@@ -335,6 +335,9 @@ Module CommonCode
 
             'Notify user of any removed codes from request
             If gretRejected(UBound(gretRejected)).Length > 0 Then alertUser("Some items in your selection were not valid and have been removed")
+        Else
+            ' No pick: no codes from an earlier pick are returned again.
+            gretCodes = {} : gretCategories = {} : gretRejected = {}
         End If
         Logtofile(sProcedure, "Exit")
     End Sub
@@ -508,6 +511,7 @@ Module CommonCode
         Logtofile(sProcedure, Replace(sPickerLink, "token=" & gToken & "&", "token=***&"))
         Logtofile(sProcedure, "initialise navigation")
 
+        gFragment = ""
         oBrowser.WebViewBrowser1.Source = New Uri(sPickerLink)
         Logtofile(sProcedure, "Show Series Picker")
         'Invoke the webview browser blocking the main thread

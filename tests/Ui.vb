@@ -13,14 +13,17 @@ Module Ui
         Dim thread As New Thread(CType(
             Sub()
                 Dim stepIndex As Integer = 0
+                Dim busy As Boolean = False
                 Dim timer As New Windows.Forms.Timer With {.Interval = 200}
                 AddHandler timer.Tick,
                     Sub()
-                        If stepIndex >= steps.Length Then Return
+                        If busy OrElse stepIndex >= steps.Length Then Return
                         For Each form As Form In Application.OpenForms
                             If form.Name = steps(stepIndex).Form AndAlso form.Visible Then
+                                busy = True
                                 stepIndex += 1
                                 steps(stepIndex - 1).Act(form)
+                                busy = False
                                 Exit For
                             End If
                         Next

@@ -15,7 +15,7 @@ Namespace Microsoft.Web.WebView2.WinForms
         Inherits Control
         Implements ISupportInitialize
 
-        Private ReadOnly lstLinks As New ListBox With {.Dock = DockStyle.Fill, .Name = "lstLinks"}
+        Private ReadOnly lstLinks As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False, .Name = "lstLinks"}
         Private ReadOnly linkTargets As New List(Of Uri)
         Private filling As Boolean
         Private sourceUri As Uri
