@@ -15,7 +15,7 @@ Public Class BrowseTests
 
     ''' <summary>SearchByBrowser, then SearchNext until False: each id with its attributes.</summary>
     Private Shared Function Browse(ParamArray steps As (String, Action(Of Form))()) As List(Of (Id As String, Attributes As Dictionary(Of String, Object)))
-        Dim db = Open("silent:on")
+        Dim db = Open("seriescategory:Economics;silent:on")
         Return Drive(Function()
                          Dim found As New List(Of (String, Dictionary(Of String, Object)))
                          Dim attrNames As String = ""

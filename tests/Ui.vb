@@ -5,7 +5,7 @@ Module Ui
 
     ''' <summary>
     ''' Runs work; whenever a form named in the steps is open, its step runs once on the UI thread.
-    ''' The steps are taken in order.
+    ''' The steps are taken in order; forms still open after a minute are closed.
     ''' </summary>
     Function Drive(Of T)(work As Func(Of T), ParamArray steps As (Form As String, Act As Action(Of Form))()) As T
         Dim result As T
@@ -14,9 +14,15 @@ Module Ui
             Sub()
                 Dim stepIndex As Integer = 0
                 Dim busy As Boolean = False
+                Dim deadline As Date = Now.AddSeconds(60)
                 Dim timer As New Windows.Forms.Timer With {.Interval = 200}
                 AddHandler timer.Tick,
                     Sub()
+                        If Now > deadline Then
+                            For Each form As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                form.Close()
+                            Next
+                        End If
                         If busy OrElse stepIndex >= steps.Length Then Return
                         For Each form As Form In Application.OpenForms
                             If form.Name = steps(stepIndex).Form AndAlso form.Visible Then
