@@ -94,8 +94,10 @@ Public Class Service
                 If day.DayOfWeek <> DayOfWeek.Saturday AndAlso day.DayOfWeek <> DayOfWeek.Sunday Then periods.Add(day)
             Next
         Else
-            While Shift(first, periods.Count, frequency) <= last
-                periods.Add(Shift(first, periods.Count, frequency))
+            Dim day As Date = first
+            While day <= last
+                periods.Add(day)
+                day = Shift(first, periods.Count, frequency)
             End While
         End If
         If Not series.Dates.Exists(Function(d) d >= first AndAlso d <= last) Then Return SeriesError(code, frequency, NoData)
@@ -114,10 +116,11 @@ Public Class Service
 
     ''' <summary>yyyy-MM-dd, BDATE, LATESTDATE, or a count of D, W, M, Q or Y from the latest date.</summary>
     Private Shared Function Resolve(text As String, series As Series, ByRef day As Date) As Boolean
-        Dim relative As Match = Regex.Match(text.ToUpperInvariant(), "^([+-]?\d+)([DWMQY])$")
-        If text.ToUpperInvariant() = "BDATE" Then
+        Dim upper As String = text.ToUpperInvariant()
+        Dim relative As Match = Regex.Match(upper, "^([+-]?\d+)([DWMQY])$")
+        If upper = "BDATE" Then
             day = series.Dates.First()
-        ElseIf text.ToUpperInvariant() = "LATESTDATE" Then
+        ElseIf upper = "LATESTDATE" Then
             day = series.Dates.Last()
         ElseIf relative.Success Then
             day = Shift(series.Dates.Last(), CInt(relative.Groups(1).Value), relative.Groups(2).Value)
