@@ -48,7 +48,7 @@ Module Example
                     End If
             End Select
             Return 0
-        Catch ex As COMException
+        Catch ex As Exception
             Console.WriteLine(ex.Message.Trim().Replace(vbCr, Environment.NewLine))
             Return 1
         End Try

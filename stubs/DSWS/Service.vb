@@ -14,7 +14,6 @@ Public Class Service
     Private Const InvalidCode As String = "$$""ER"", E100, INVALID CODE OR EXPRESSION ENTERED"
     Private Const NoData As String = "$$""ER"", 0904, NO DATA AVAILABLE"
     Private ReadOnly store As Store
-    Private ReadOnly tokens As New Dictionary(Of String, Date)
 
     Public Sub New(store As Store)
         Me.store = store
@@ -38,18 +37,29 @@ Public Class Service
         Dim user As String = Text(request, "UserName")
         If Not store.Accounts.ContainsKey(user) Then Return Fault("ACF01004: the user " & user & " is not recognised")
         If store.Accounts(user) <> Text(request, "Password") Then Return Fault("ACF01012: the password does not match the user " & user)
-        Dim token As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
         Dim expiry As Date = Date.UtcNow.AddHours(24)
-        SyncLock tokens
-            tokens(token) = expiry
-        End SyncLock
+        Dim token As String = Sign(user, expiry.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture))
         Return Xml(E("DSGetTokenResponse", E("Properties"), E("TokenExpiry", expiry.ToString("yyyy-MM-ddTHH:mm:ssZ")), E("TokenValue", token)))
     End Function
 
+    ''' <summary>
+    ''' A token carries its user and expiry, signed with the user's password, so that it stays good
+    ''' until its expiry across restarts and in every copy of the stand-in reading the same accounts.
+    ''' </summary>
+    Private Function Sign(user As String, expiry As String) As String
+        Dim signature As Byte()
+        Using sha As SHA256 = SHA256.Create()
+            signature = sha.ComputeHash(Encoding.UTF8.GetBytes(user & "." & expiry & "." & store.Accounts(user)))
+        End Using
+        Return user & "." & expiry & "." & BitConverter.ToString(signature).Replace("-", "")
+    End Function
+
     Private Function Issued(token As String) As Boolean
-        SyncLock tokens
-            Return tokens.ContainsKey(token) AndAlso tokens(token) > Date.UtcNow
-        End SyncLock
+        Dim parts As String() = token.Split("."c)
+        Dim expiry As Date
+        Return parts.Length = 3 AndAlso store.Accounts.ContainsKey(parts(0)) AndAlso
+            Date.TryParseExact(parts(1), "yyyyMMddHHmmss", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal, expiry) AndAlso
+            expiry > Date.UtcNow AndAlso token = Sign(parts(0), parts(1))
     End Function
 
     Private Function GetData(request As XDocument) As Answer
