@@ -77,9 +77,10 @@ Public Class BrabeLorDatabase
         LogToFile(ROUTINE, "INCOMING PARAMETERS: objectid: " & objectId & " destfreqinfo: " & destFreqInfo)
 
         Dim params() As String = {}  'Child object array used to store results of splitting the objectstring for exprs
-        If objectId.StartsWith("(") And objectId.EndsWith(")") Then
-            objectId = objectId.Trim(CChar("("), CChar(")"))
-        End If
+        ' Outer parentheses are removed only while they enclose the whole id as one group.
+        While Regex.IsMatch(objectId, "^\((?>[^()]+|\((?<depth>)|\)(?<-depth>))*(?(depth)(?!))\)$")
+            objectId = Mid(objectId, 2, Len(objectId) - 2)
+        End While
 
         Dim gStaticDestFreqInfo As String = ""
         Dim gDWEFrequency As String = ""
@@ -257,13 +258,14 @@ Public Class BrabeLorDatabase
         gStaticDestFreqInfo = gTimeSeriesDataRange(0)
 
         'Parse time series request to see which frequency is requested, if any so we can request appropriate freqs from DSWS
-        Select Case Left(gTimeSeriesDataRange(0), 1)
-            ' Only the first letter is used, so "D5" becomes "D". Annual maps to "Y", and anything
-            ' else sends no frequency. Daily is mapped back to "D5" for EViews in the attributes.
-            Case "A"
+        Select Case Left(gTimeSeriesDataRange(0), 1).ToUpper
+            ' Only the first letter is used, in either case, so "D5" becomes "D". Annual (A or Y)
+            ' maps to "Y", and anything else sends no frequency. Daily is mapped back to "D5" for
+            ' EViews in the attributes.
+            Case "A", "Y"
                 gTimeSeriesDataRange(0) = "Y"
             Case "D", "W", "M", "Q"
-                gTimeSeriesDataRange(0) = Left(gTimeSeriesDataRange(0), 1)
+                gTimeSeriesDataRange(0) = Left(gTimeSeriesDataRange(0), 1).ToUpper
             Case Else
                 gTimeSeriesDataRange(0) = ""
         End Select
@@ -377,7 +379,8 @@ Redo:
             ' keeps it aligned with gretCodes.
             gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
             gStaticSeries = Join(gretCodes, ",") & "," & objectId
-            gretCodes = Split(gStaticSeries, ",", -1, CompareMethod.Binary)
+            gretCodes = Split(Join(gretCodes, ",") & ",", ",", -1, CompareMethod.Binary)
+            gretCodes(UBound(gretCodes)) = objectId
             gretCategories = If(Join(gretCategories, ",") & ",", "???").Split(CChar(","))
             gExtendedOutput = False
             LogToFile(ROUTINE, "Re-extracting basic data for series: " & gStaticSeries)

@@ -49,7 +49,7 @@ Public Class BrabeLorDatabaseManager
 
             If gSilent Then prefs = prefs & ";silent:on"
             If gUseHttp10 Then prefs = prefs & ";usehttp10:on"
-            If gSSL Then prefs = prefs & ";ssl:on"
+            If gSSL Then prefs = prefs & ";ssl:on" Else prefs = prefs & ";ssl:off"
 
             ' debugnodata goes first. debug:on is written only when debugnodata is off, because
             ' SetPreferences turns debug on for debugnodata anyway.
@@ -244,6 +244,7 @@ Public Class BrabeLorDatabaseManager
                 gSSL = True
                 LogToFile(sFunctionName, "Use SSL override detected")
             End If
+            If preferenceName.ToLower = "ssl" And preferenceValue.ToLower = "off" Then gSSL = False
 
         Next
         If gDEBUG Then
@@ -324,7 +325,7 @@ Public Class BrabeLorDatabaseManager
                     End If
 
                     opts.Add(optKey, optValue)
-                    LogToFile(sFuncName, "other option key/value: " & optKey & "/" & optValue)
+                    LogToFile(sFuncName, "other option key/value: " & optKey & "/" & IIf(optKey = "proxypwd", "***", optValue))
                 Next
             End If
         End If
@@ -352,7 +353,7 @@ Public Class BrabeLorDatabaseManager
                 LogToFile(sFuncName, "No EViews SSL Proxy defined.")
             Else
                 proxysslprotocol = "http"
-                proxysslport = 433
+                proxysslport = 443
                 proxysslserver = CStr(opts.Item("proxyserverssl"))
                 LogToFile(sFuncName, "EViews SSL Proxy defined.")
             End If

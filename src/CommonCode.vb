@@ -183,6 +183,8 @@ Module CommonCode
                 oWebResponse = TryCast(oEX.Response, HttpWebResponse)
             End If
         End Try
+        ' A timeout or a dropped connection leaves no response to read.
+        If oWebResponse Is Nothing Then Return "Unable to connect to Datastream. Please check your network connectivity to " & gProtocol & gSERVERADDRESS
         Logtofile(sProcedure, "Process response")
         Dim oResponseStream As Stream = oWebResponse.GetResponseStream()
         Dim oStreamReader As New StreamReader(oResponseStream)
@@ -637,6 +639,10 @@ Module CommonCode
                 oGetDataWebResponse = TryCast(oEX.Response, HttpWebResponse)
             End If
         End Try
+        If oGetDataWebResponse Is Nothing Then
+            alertUser("Unable to connect to Datastream. Please check your network connectivity to " & gProtocol & gSERVERADDRESS)
+            Exit Sub
+        End If
         Logtofile(sProcedure, "Process POST response")
         Dim oGDStream As Stream = oGetDataWebResponse.GetResponseStream()
         Dim oStreamRead As New StreamReader(oGDStream)
@@ -1088,6 +1094,10 @@ Module CommonCode
                 oGetDataWebResponse = TryCast(oEX.Response, HttpWebResponse)
             End If
         End Try
+        If oGetDataWebResponse Is Nothing Then
+            gErrorDetail = "Unable to connect to Datastream. Please check your network connectivity to " & gProtocol & gSERVERADDRESS
+            Return False
+        End If
         'processing XML monitoring - use this doc for processing into the info array
         Dim oTimeSeriesDataResponse As New XmlDocument
         Logtofile(sProcedure, "Process POST response")

@@ -31,7 +31,7 @@ Friend Class DSWSLogin
             If loginout = "OK" Then
                 LogToFile(methodName, "Token request successful")
                 DialogResult = System.Windows.Forms.DialogResult.OK
-                ActiveForm.Close()
+                Me.Close()
             Else
                 LogToFile(methodName, "Token request failure: " & loginout)
                 ' The first matching code wins, and replies that match none are shown to the user
@@ -56,7 +56,7 @@ Friend Class DSWSLogin
         gToken = "cancelled"
         LogToFile("login dialog", "dialog cancel selected")
         DialogResult = System.Windows.Forms.DialogResult.Cancel
-        ActiveForm.Close()
+        Me.Close()
     End Sub
 
 End Class

@@ -50,6 +50,7 @@ Public Class DatabaseTests
     Sub WithoutCredentialsTheLoginDialogRefusesEmptyAndUnknownIdsThenSignsIn()
         Dim db = Open("silent:on;debug:on", "", "")
         Dim vals As Object = Nothing, ids As Object = Nothing
+        Dim otherStayedOpen As Boolean
         Dim attributes = Drive(Function() Fetch(db, "VOD", "D 2000-01-03 2000-01-04", vals, ids),
             ("DSWSLogin", Sub(form) Find(Of Button)(form, "cmdLogin").PerformClick()),
             ("DSWSLogin", Sub(form)
@@ -59,13 +60,57 @@ Public Class DatabaseTests
                           End Sub),
             ("DSWSLogin", Sub(form)
                               Find(Of TextBox)(form, "txtDSID").Text = "ds:" & User
+                              Dim other As New Form()
+                              other.Show()
+                              Dim deadline As Date = Now.AddSeconds(10)
+                              While Form.ActiveForm IsNot other AndAlso Now < deadline
+                                  Application.DoEvents()
+                              End While
                               Find(Of Button)(form, "cmdLogin").PerformClick()
+                              otherStayedOpen = Not other.IsDisposed
+                              other.Close()
                           End Sub))
         Assert.Equal(2, attributes("obs"))
+        Assert.True(otherStayedOpen)
         Dim log As String = IO.File.ReadAllText(LogFile)
         Assert.Contains("Please enter a Datastream ID", log)
         Assert.Contains("Token request failure: ACF01004", log)
         Assert.True(IO.File.Exists(TokenFile))
+    End Sub
+
+    <Fact>
+    Sub DroppedConnectionIsReportedForTheTokenAndTheData()
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim dropping As New Thread(Sub()
+                                       Try
+                                           While True
+                                               Using client = listener.AcceptTcpClient()
+                                                   client.GetStream().Read(New Byte(65535) {}, 0, 65536)
+                                               End Using
+                                           End While
+                                       Catch ex As Exception
+                                       End Try
+                                   End Sub) With {.IsBackground = True}
+        dropping.Start()
+        Dim manager As New BrabeLorDatabaseManager()
+        manager.SetPreferences("silent:on;ssl:off")
+        manager.GetAttributes("EViews13 2023-05-01")
+        Try
+            IO.File.Delete(TokenFile)
+            Dim db = manager.OpenDb("BrabeLor", EViewsEdx.OpenCreateMode.Open, EViewsEdx.ReadWriteMode.Read, "localhost:" & CType(listener.LocalEndpoint, IPEndPoint).Port, User, Password)
+            Dim vals As Object = Nothing, ids As Object = Nothing
+            Dim failure As Exception = Record.Exception(Sub() Drive(Function() Fetch(db, "VOD", "D 2000-01-03 2000-01-04", vals, ids),
+                ("DSWSLogin", Sub(form) Find(Of Button)(form, "cmdCancel").PerformClick())))
+            Assert.IsType(Of COMException)(failure)
+            IO.File.WriteAllText(TokenFile, "token=STOREDexpiry=" & Now.AddHours(20))
+            failure = Assert.Throws(Of COMException)(Sub() Fetch(db, "VOD", "D 2000-01-03 2000-01-04", vals, ids))
+            Assert.Contains("Unable to connect to Datastream", failure.Message)
+        Finally
+            manager.SetPreferences("silent:on")
+            manager.GetAttributes("EViews13 2023-05-01")
+            listener.Stop()
+        End Try
     End Sub
 
     <Fact>
@@ -104,6 +149,9 @@ Public Class DatabaseTests
         Assert.Equal("2000-06-01", ids(UBound(ids)))
         Fetch(db, "UKCPI~@2000-03-01", "M 2000-01-01 2000-12-31", vals, ids)
         Assert.Equal({100.6}, CType(vals, Object()).Cast(Of Double)())
+        attributes = Fetch(db, "UKCPI~y", "M 2000-01-01 2001-12-31", vals, ids)
+        Assert.Equal("Y", attributes("Freq"))
+        Assert.Equal({"2000-01-01", "2001-01-01"}, CType(ids, Object()).Cast(Of String)())
         attributes = Fetch(db, "USGDP~BDATE", "Q 2001-01-01 2001-06-30", vals, ids)
         Assert.Equal("2000-01-01", attributes("Start_date"))
         Assert.Equal(6, attributes("obs"))
@@ -150,6 +198,8 @@ Public Class DatabaseTests
         Dim bond = Attributes(attr)
         Assert.Equal("1998-06-07", bond("Start"))
         Assert.Equal("2029-12-07", bond("End"))
+        db.ReadObjectAttributes("PCH#(UKCPI,1Y)", "", attr)
+        Assert.Equal(10, Attributes(attr).Count)
     End Sub
 
     <Fact>

@@ -23,6 +23,7 @@ Public Class ManagerTests
     Sub ProxyOptionsSetTheDefaultProxyWithAndWithoutDomain()
         Dim manager As New BrabeLorDatabaseManager()
         Dim before As IWebProxy = WebRequest.DefaultWebProxy
+        manager.SetPreferences("silent:on;debug:on")
         Try
             manager.GetAttributes(CurrentEViews & " (proxyserver=proxy.local:8080,proxyuser=anna,proxypwd=secret)")
             Dim proxy As WebProxy = WebRequest.DefaultWebProxy
@@ -38,6 +39,11 @@ Public Class ManagerTests
             Assert.Equal("anna", credentials.UserName)
             Assert.Equal("CORP", credentials.Domain)
             Assert.Equal("secret", credentials.Password)
+            Assert.DoesNotContain("secret", IO.File.ReadAllText(LogFile))
+
+            manager.GetAttributes(CurrentEViews & " (proxyserver=proxy.local,proxyserverssl=secure.local)")
+            proxy = WebRequest.DefaultWebProxy
+            Assert.Equal(New Uri("http://secure.local:443/"), proxy.Address)
         Finally
             WebRequest.DefaultWebProxy = before
         End Try
@@ -60,6 +66,12 @@ Public Class ManagerTests
         Assert.False(Drive(Function() manager.ConfigurePreferences("", "", "", unchanged),
             ("DatastreamPreferences", Sub(form) Find(Of Button)(form, "cmdCancel").PerformClick())))
         Assert.Equal("kept", unchanged)
+
+        manager.SetPreferences("silent:on;ssl:off")
+        Drive(Function() manager.ConfigurePreferences("", "", "", prefs),
+            ("DatastreamPreferences", Sub(form) Find(Of Button)(form, "cmdSetPrefs").PerformClick()))
+        Assert.Contains(";ssl:off", prefs)
+        manager.SetPreferences("silent:on")
     End Sub
 
 End Class

@@ -68,7 +68,8 @@ Public Class Service
         Dim dates As XElement = Child(dataRequest, "Date")
         Dim instrument As String = Child(Child(dataRequest, "Instrument"), "Value").Value
         Dim datatypes As String() = Child(dataRequest, "DataTypes").Elements().Select(Function(d) Child(d, "Value").Value).ToArray()
-        If Child(dates, "Kind").Value = "Snapshot" Then Return Snapshot(instrument.Split(","c), datatypes)
+        ' The commas inside an expression's parentheses stay in that expression.
+        If Child(dates, "Kind").Value = "Snapshot" Then Return Snapshot(Regex.Split(instrument, ",(?![^(]*\))"), datatypes)
         Return TimeSeries(instrument, datatypes(0), Child(dates, "Start").Value, Child(dates, "End").Value, Child(dates, "Frequency").Value)
     End Function
 
