@@ -364,7 +364,7 @@ Public Class BrabeLorDatabase
 
 Redo:
         For ix = 0 To UBound(gretCodes)
-            If objectId = gretCodes(ix) Then
+            If objectId.ToUpper = gretCodes(ix).ToUpper Then
                 LogToFile(ROUTINE, "Building attributes for " & objectId)
                 attr = BuildAttributeArray(ix)
                 Exit For

@@ -753,8 +753,9 @@ Module CommonCode
         'find the ID to which we are populating the array. It's ID specific as not all series askes for all dtypes
         For s% = 0 To UBound(gInfoArray, 1)
             ' If the series is not found, s% ends one past the last row and the indexing below
-            ' fails. Every returned symbol must match a gretCodes entry exactly.
-            If gInfoArray(s%, 0) = series Then Exit For
+            ' fails. Codes are requested upper-cased, so every returned symbol must match a
+            ' gretCodes entry apart from case.
+            If gInfoArray(s%, 0).ToUpper = series.ToUpper Then Exit For
         Next s%
 
         'set a flag and retrieve information if its a bond for bond specific dates

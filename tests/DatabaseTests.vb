@@ -186,6 +186,7 @@ Public Class DatabaseTests
     Sub UncachedEquityAndBondGetTheirTenBasicAttributes()
         Dim db = Open("silent:on")
         Dim attr As Object = Nothing
+        db.ReadObjectAttributes("vod", "", attr)
         db.ReadObjectAttributes("VOD", "", attr)
         Dim equity = Attributes(attr)
         Assert.Equal(10, equity.Count)
