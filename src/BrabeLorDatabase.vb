@@ -374,13 +374,13 @@ Redo:
         ' Check exit by for loop or exit for: 
         If ix > UBound(gretCodes) Then
             LogToFile(ROUTINE, "Cannot build attributes for " & objectId & " (NOT CACHED). Re-extract basic data")
-            ' objectId is appended to the cached code list and the basic data is fetched again for
-            ' all codes. gretCategories gets one trailing empty entry at the same position, which
+            ' objectId is appended whole, commas included, to the cached code list (after an empty
+            ' entry for gStaticSeries' leading comma when the list was empty), and the basic data
+            ' is fetched again for all codes. gretCategories gets one trailing empty entry at the same position, which
             ' keeps it aligned with gretCodes.
             gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
             gStaticSeries = Join(gretCodes, ",") & "," & objectId
-            gretCodes = Split(Join(gretCodes, ",") & ",", ",", -1, CompareMethod.Binary)
-            gretCodes(UBound(gretCodes)) = objectId
+            gretCodes = If(gretCodes.Length = 0, {""}, gretCodes).Concat({objectId}).ToArray()
             gretCategories = If(Join(gretCategories, ",") & ",", "???").Split(CChar(","))
             gExtendedOutput = False
             LogToFile(ROUTINE, "Re-extracting basic data for series: " & gStaticSeries)

@@ -201,6 +201,8 @@ Public Class DatabaseTests
         Assert.Equal("2029-12-07", bond("End"))
         db.ReadObjectAttributes("PCH#(UKCPI,1Y)", "", attr)
         Assert.Equal(10, Attributes(attr).Count)
+        db.ReadObjectAttributes("FTSE100", "", attr)
+        Assert.Equal("Equity Index", Attributes(attr)("Category"))
     End Sub
 
     <Fact>
