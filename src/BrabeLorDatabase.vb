@@ -291,7 +291,7 @@ Public Class BrabeLorDatabase
         ' values. Column 0 holds dates and column 1 holds values. When the first date is the
         ' no-data marker, ids stays Nothing, which EViews accepts.
         ReDim vals(UBound(gTimeSeriesInfoArray, 1) - 1)
-        If gTimeSeriesInfoArray(0, 0).ToLower <> ("NO DATA AVAILABLE").ToLower Then
+        If gTimeSeriesInfoArray(0, 0).ToLower <> gNODATA.ToLower Then
             ReDim ids(UBound(gTimeSeriesInfoArray, 1) - 1)
         End If
         For ix As Long = 0 To UBound(gTimeSeriesInfoArray, 1) - 1
@@ -314,9 +314,9 @@ Public Class BrabeLorDatabase
         'attr(0,1) value
         Dim attribs(8, 1)
         'Return the start and end dates - note that if there is no data then return the requested start and end dates
-        attribs(0, 0) = "Start_date" : attribs(0, 1) = IIf(gTimeSeriesInfoArray(0, 0) = "NO DATA AVAILABLE", gTimeSeriesDataRange(1), gTimeSeriesInfoArray(0, 0))
+        attribs(0, 0) = "Start_date" : attribs(0, 1) = IIf(gTimeSeriesInfoArray(0, 0) = gNODATA, gTimeSeriesDataRange(1), gTimeSeriesInfoArray(0, 0))
         ' The end date comes from the last copied row, not the final array row.
-        attribs(1, 0) = "end" : attribs(1, 1) = IIf(gTimeSeriesInfoArray(0, 0) = "NO DATA AVAILABLE", gTimeSeriesDataRange(2), gTimeSeriesInfoArray(UBound(gTimeSeriesInfoArray, 1) - 1, 0))
+        attribs(1, 0) = "end" : attribs(1, 1) = IIf(gTimeSeriesInfoArray(0, 0) = gNODATA, gTimeSeriesDataRange(2), gTimeSeriesInfoArray(UBound(gTimeSeriesInfoArray, 1) - 1, 0))
         attribs(2, 0) = "Freq" : attribs(2, 1) = IIf(gTimeSeriesReturnFrequency.ToUpper = "D", "D5", gTimeSeriesReturnFrequency.ToUpper)
         LogToFile(ROUTINE, "Preview Error Issue: Frequency requested= " & gStaticDestFreqInfo & " Frequency Returned=" & attribs(2, 1).ToString)
         attribs(3, 0) = "obs" : attribs(3, 1) = vals.length
@@ -334,7 +334,7 @@ Public Class BrabeLorDatabase
         Next
         ' gTimeSeriesReturnFrequency and gTimeSeriesDataRange(0) were set equal before the fetch,
         ' so the base-frequency remark appears only if the fetch changed one of them.
-        attribs(7, 0) = "remarks" : If gTimeSeriesInfoArray(0, 0).ToLower = ("NO DATA AVAILABLE").ToLower Then
+        attribs(7, 0) = "remarks" : If gTimeSeriesInfoArray(0, 0).ToLower = gNODATA.ToLower Then
             attribs(7, 1) = "BrabeLor import responded: NO DATA AVAILABLE"
         ElseIf gTimeSeriesReturnFrequency.ToUpper = gTimeSeriesDataRange(0).ToUpper Then
             attribs(7, 1) = "Data Imported from BrabeLor on: " & Now.ToLongDateString & " at " & Now.ToShortTimeString
@@ -378,7 +378,7 @@ Redo:
             ' entry for gStaticSeries' leading comma when the list was empty), and the basic data
             ' is fetched again for all codes. gretCategories gets one trailing empty entry at the same position, which
             ' keeps it aligned with gretCodes.
-            gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
+            gStaticDatatypes = gBASICDATATYPES
             gStaticSeries = Join(gretCodes, ",") & "," & objectId
             gretCodes = If(gretCodes.Length = 0, {""}, gretCodes).Concat({objectId}).ToArray()
             gretCategories = If(Join(gretCategories, ",") & ",", "???").Split(CChar(","))
@@ -465,7 +465,7 @@ Redo:
                 LogToFile(ROUTINE, "Series codes detected - check for changes...")
                 If Not CompareStringArrays(gretCodes, tmpCodes) Then
                     LogToFile(ROUTINE, "New series returned so re-extract basic data")
-                    gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
+                    gStaticDatatypes = gBASICDATATYPES
                     gStaticSeries = Join(gretCodes, ",")
                     gExtendedOutput = False
                     GetDSWSStaticData()

@@ -58,7 +58,7 @@ Public Class BrabeLorDatabaseManager
 
             ' Only values that differ from the SetPreferences defaults are stored, and they are
             ' compared case-insensitively.
-            If gSERVERADDRESS.ToLower <> "product.datastream.com" Then prefs = prefs & ";serveraddress:" & gSERVERADDRESS
+            If gSERVERADDRESS.ToLower <> defaultServerUrl Then prefs = prefs & ";serveraddress:" & gSERVERADDRESS
             If gDefaultNAString.ToLower <> "#n/a" Then prefs = prefs & ";NAString:" & gDefaultNAString
             ' Joined with "|", which SetPreferences splits on, so an entry holding "|" or ";" does
             ' not come back intact.
@@ -162,7 +162,7 @@ Public Class BrabeLorDatabaseManager
         ' gDefaultSeriesCategory and gRedirects are not reset here.
         gDEBUG = False
         gDEBUGNODATA = False
-        gSERVERADDRESS = "product.datastream.com"
+        gSERVERADDRESS = defaultServerUrl
         gDefaultNAString = "#N/A"
         gSSL = True
         gUseHttp10 = False
@@ -193,7 +193,7 @@ Public Class BrabeLorDatabaseManager
             If preferenceName.ToLower = "debug" And preferenceValue.ToLower = "on" Then
                 ' The log file is recreated before gDEBUG is set, so the version line starts a
                 ' fresh log.
-                File.WriteAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BrabeLor.log"), Now.ToString + " [" + sFunctionName.ToUpper + "] Debug File Created." + vbCrLf)
+                File.WriteAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), gLOGFILE), Now.ToString + " [" + sFunctionName.ToUpper + "] Debug File Created." + vbCrLf)
                 gDEBUG = True
                 LogToFile(sFunctionName, "BrabeLor version: " & gBrabeLorVersion)
                 LogToFile(sFunctionName, "Debug override detected")
@@ -204,7 +204,7 @@ Public Class BrabeLorDatabaseManager
             If preferenceName.ToLower = "debugnodata" And preferenceValue.ToLower = "on" Then
                 gDEBUGNODATA = True
                 If gDEBUG = False Then
-                    File.WriteAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BrabeLor.log"), Now.ToString + " [" + sFunctionName.ToUpper + "] Debug File Created." + vbCrLf)
+                    File.WriteAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), gLOGFILE), Now.ToString + " [" + sFunctionName.ToUpper + "] Debug File Created." + vbCrLf)
                     gDEBUG = True
                     LogToFile(sFunctionName, "BrabeLor version: " & gBrabeLorVersion)
                 End If

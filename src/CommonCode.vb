@@ -113,7 +113,7 @@ Module CommonCode
         oRequestXML.SelectSingleNode("//*[local-name()='UserName']").InnerText = strID
         oRequestXML.SelectSingleNode("//*[local-name()='Password']").InnerText = strPWD
         SetVersionInfo(strEDXVersion, oRequestXML.SelectSingleNode("//*[local-name()='Properties']"))
-        Dim sService As String = gProtocol & gSERVERADDRESS & "/dswsclient/V1/DSService.svc/rest/GetToken"
+        Dim sService As String = gProtocol & gSERVERADDRESS & gDSWSURL & "GetToken"
         Dim oWebResponse As HttpWebResponse
         Dim sProcedure As String = "Get Token"
 
@@ -568,7 +568,7 @@ Module CommonCode
 
         'create the XML post request for data.
         Dim strEDXVersion As String = "__AppID," & gEDXVersion
-        sRESTURL = gProtocol & gSERVERADDRESS & "/dswsclient/V1/DSService.svc/rest/GetData"
+        sRESTURL = gProtocol & gSERVERADDRESS & gDSWSURL & "GetData"
         Dim oPostXML As New XmlDocument
 
         'construct the post data
@@ -1027,7 +1027,7 @@ Module CommonCode
         Logtofile(sProcedure, "Entry")
         'create the XML post request for data.
         Dim strEDXVersion As String = "__AppID," & gEDXVersion
-        sRESTURL = gProtocol & gSERVERADDRESS & "/dswsclient/V1/DSService.svc/rest/GetData"
+        sRESTURL = gProtocol & gSERVERADDRESS & gDSWSURL & "GetData"
         Dim oPostXML As New XmlDocument
         'construct the post data
         'Then insert the datatypes and the series code

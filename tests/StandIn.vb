@@ -3,8 +3,8 @@ Module StandIn
 
     Public Const User As String = "ZBRA001"
     Public Const Password As String = "brabelor"
-    Public ReadOnly TokenFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "BrabeLor.tok")
-    Public ReadOnly LogFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "BrabeLor.log")
+    Public ReadOnly TokenFile As String = IO.Path.Combine(IO.Path.GetTempPath(), gTOKENFILE)
+    Public ReadOnly LogFile As String = IO.Path.Combine(IO.Path.GetTempPath(), gLOGFILE)
     Private server As DSWS.Server
 
     ''' <summary>A fresh session: no token file, no cached codes.</summary>
