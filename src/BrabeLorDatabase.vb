@@ -381,7 +381,7 @@ Redo:
             gStaticDatatypes = gBASICDATATYPES
             gStaticSeries = Join(gretCodes, ",") & "," & objectId
             gretCodes = If(gretCodes.Length = 0, {""}, gretCodes).Concat({objectId}).ToArray()
-            gretCategories = If(Join(gretCategories, ",") & ",", "???").Split(CChar(","))
+            gretCategories = (Join(gretCategories, ",") & ",").Split(","c)
             gExtendedOutput = False
             LogToFile(ROUTINE, "Re-extracting basic data for series: " & gStaticSeries)
             GetDSWSStaticData()
@@ -390,11 +390,11 @@ Redo:
         End If
 
         ' append extended output if an economic time series
-        If InStr(gSeriesCategory.Select(Function(kvp As KeyValuePair(Of String, Integer)) kvp).Where(Function(kvp As KeyValuePair(Of String, Integer)) kvp.Value = gretCategories(ix)).First.Key.ToLower, ("economics")) > 0 Then
+        If InStr(gSeriesCategory.Where(Function(kvp As KeyValuePair(Of String, Integer)) kvp.Value = gretCategories(ix)).First.Key.ToLower, "economics") > 0 Then
             ' These writes replace the shared gStaticDatatypes and gStaticSeries, so later callers
             ' see the extended request, not the basic one.
             gStaticDatatypes = "EADJ;ECONV;ESRCE;ESFREQ;DISC;EPCLS;ESCLS;ESUNT"
-            gStaticSeries = objectId.ToString
+            gStaticSeries = objectId
             gExtendedOutput = True
             gExtendedElement = 0
             LogToFile(ROUTINE, "Extracting extended attributes for " & objectId)

@@ -145,7 +145,7 @@ Public Class BrabeLorDatabaseManager
 
 #Region " SetPreferences "
     Public Sub SetPreferences(prefs As String) Implements IDatabaseManager.SetPreferences
-        gBrabeLorVersion = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileVersion.[ToString]()
+        gBrabeLorVersion = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileVersion
         Dim sFunctionName As String = "SetPreferences"
         Dim sPassedPrefs As String = prefs
         ' Collapses doubled separators and strips one leading and one trailing ";" so Split yields

@@ -1601,26 +1601,24 @@ BADAUDIT:
             Dim oKVPDocument As New XmlDocument
             oKVPDocument.LoadXml(sPropertyNodeTemplate)
             'now create the array of properties NAME, KEY
-            Dim nVersion As XmlNode
             Dim nKVPVersion As XmlNode
             'strip first and only parent and set to remove the nil attribute
-            nVersion = Node
-            nVersion.Attributes.RemoveNamedItem("nil", "http://www.w3.org/2001/XMLSchema-instance")
+            Node.Attributes.RemoveNamedItem("nil", "http://www.w3.org/2001/XMLSchema-instance")
             Dim aProperty() As String = Split(Properties, ",")
             nKVPVersion = oKVPDocument.ChildNodes(0).CloneNode(True)
             nKVPVersion.SelectNodes("./*").Item(0).InnerText = aProperty(0)
             nKVPVersion.SelectNodes("./*").Item(1).InnerText = aProperty(1)
             'The namespace of the newly prepared KVP node is different to that of the target node,
             'so the KVP node is imported into the target document before it is appended as a child element.
-            Dim nDestination As XmlDocument = nVersion.OwnerDocument
+            Dim nDestination As XmlDocument = Node.OwnerDocument
             If nKVPVersion IsNot nDestination Then
                 nKVPVersion = nDestination.ImportNode(nKVPVersion, True)
             End If
             ' The pair always goes to the second child of the document root, whatever Node is.
             ' Both request templates must keep their top-level Properties element in that
             ' position. Node itself only loses its nil attribute.
-            nVersion.OwnerDocument.ChildNodes(0).ChildNodes(1).Attributes.RemoveNamedItem("nil", "http://www.w3.org/2001/XMLSchema-instance")
-            nVersion.OwnerDocument.ChildNodes(0).ChildNodes(1).AppendChild(nKVPVersion)
+            Node.OwnerDocument.ChildNodes(0).ChildNodes(1).Attributes.RemoveNamedItem("nil", "http://www.w3.org/2001/XMLSchema-instance")
+            Node.OwnerDocument.ChildNodes(0).ChildNodes(1).AppendChild(nKVPVersion)
         End If
     End Sub
 End Module

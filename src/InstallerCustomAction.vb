@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Configuration.Install
 Imports System.IO
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports System.Diagnostics
@@ -122,8 +121,6 @@ Public Class InstallerCustomAction
 
         ' create a fake file so that eviews loads our com - without this, the com gets installed globally but is silently not loaded by EViews
 
-        Dim asm = Assembly.GetExecutingAssembly
-        Dim file = asm.Location
         ' This name and folder must match those deleted in Uninstall.
         Dim datafile = "BrabeLor.BrabeLorDatabaseManager (Datastream Online Database).txt"
         Dim filepath = "C:\ProgramData\IHS EViews\EViews\EDX\"
