@@ -82,11 +82,11 @@ Public Class BrabeLorDatabase
             objectId = Mid(objectId, 2, Len(objectId) - 2)
         End While
 
-        Dim gStaticDestFreqInfo As String = ""
-        Dim gDWEFrequency As String = ""
-        Dim gDWEDate As String = ""
-        Dim gDWESDate As String = ""
-        Dim gTimeseriesDataTypeRange As String = ""
+        Dim sRequestedFrequency As String = ""
+        Dim sDWEFrequency As String = ""
+        Dim sDWEStartDate As String = ""
+        Dim sDWEEndDate As String = ""
+        Dim sTimeSeriesDataRange As String = ""
         Dim expFrequencies() As String = New String() {"D", "W", "M", "Q", "Y"}
         'Used to test for use of formulae and modifier characters
         Dim expDateFormats() As String = New String() {"yyyy-MM-dd", "yyyy-M-dd", "yyyy-MM-d", "yyyy-m-d", "yyyy"}
@@ -135,17 +135,17 @@ Public Class BrabeLorDatabase
         'Get the data range requested in the query
         If destFreqInfo = "" Then
             'An object is still in the workfile but not in the query.  EViews sends a blank string to edxOpen for this object
-            gTimeseriesDataTypeRange = "D BDATE LATESTDATE"
+            sTimeSeriesDataRange = "D BDATE LATESTDATE"
             ' This lookup compares the full incoming id, tilde suffix included. Columns 6, 2 and 3
             ' of the cached row supply the frequency letter, start and end.
             For ix As Integer = 0 To UBound(gInfoArray)
                 If gInfoArray(ix, 0) = objectId Then
-                    gTimeseriesDataTypeRange = Left(gInfoArray(ix, 6).ToUpper, 1) & " " & gInfoArray(ix, 2) & " " & gInfoArray(ix, 3)
+                    sTimeSeriesDataRange = Left(gInfoArray(ix, 6).ToUpper, 1) & " " & gInfoArray(ix, 2) & " " & gInfoArray(ix, 3)
                     Exit For
                 End If
             Next
-            gTimeSeriesDataRange = Split(gTimeseriesDataTypeRange, " ")
-            LogToFile(ROUTINE, "Reverting to default time series date settings: " & gTimeseriesDataTypeRange)
+            gTimeSeriesDataRange = Split(sTimeSeriesDataRange, " ")
+            LogToFile(ROUTINE, "Reverting to default time series date settings: " & sTimeSeriesDataRange)
         Else
             'We are requesting a specific range for one or more objects passed in the objectid and/ or destFreqInfo
             gTimeSeriesDataRange = Split(destFreqInfo, " ")
@@ -167,7 +167,7 @@ Public Class BrabeLorDatabase
                 ' as typed, not upper-cased.
                 If parameter.Length = 1 Then
                     If expFrequencies.Contains(parameter.ToUpper) Then
-                        gDWEFrequency = parameter
+                        sDWEFrequency = parameter
                     Else
 
                         'Illegal one letter parameter Discard it.
@@ -176,7 +176,7 @@ Public Class BrabeLorDatabase
                     If parameter.IndexOf("=") = 0 Or parameter.ToLower = "" Or parameter.ToLower = "rep" Or parameter.ToLower = "ohlcv" Or parameter.ToLower = "perf" Or parameter.ToLower = "perfli" Or parameter.ToLower = "xref" Or parameter.ToLower = "list" Or Mid(parameter.ToLower, 1, 2) = "aa" Or Mid(parameter.ToLower, 1, 3) = "na=" Then
                         LogToFile(ROUTINE, "Invalid DWE keyword/parameter detected, this criteria will be ignored: " & parameter)
                     ElseIf Trim(parameter.ToUpper) = "BDATE" Then
-                        gDWEDate = "BDATE"
+                        sDWEStartDate = "BDATE"
                     ElseIf parameter.IndexOf(":") = 0 Then
                         'Strip out the : character used to denote start date and end date when sent to DSWS
                         If expFrequencies.Contains(parameter(parameter.Length - 1).ToString.ToUpper) Then
@@ -184,31 +184,31 @@ Public Class BrabeLorDatabase
                             ' also the value reported as "end" when no data comes back. ":5Y"
                             ' keeps "5Y", ":2010-03-01" is normalised, and ":2010" becomes
                             ' "2010-01-01".
-                            gDWESDate = Mid(parameter, 2, parameter.Length - 1)
+                            sDWEEndDate = Mid(parameter, 2, parameter.Length - 1)
                         ElseIf parameter.Contains("-") Then
                             ' Convert.ToDateTime parses in the current culture and throws
                             ' FormatException on text it cannot read. Nothing here catches it, so
                             ' ReadObject fails.
                             Dim nDate As Date = Convert.ToDateTime(Mid(parameter, 2))
-                            gDWESDate = nDate.ToString("yyyy-MM-dd")
+                            sDWEEndDate = nDate.ToString("yyyy-MM-dd")
                         Else
                             'We will assume fyyyy where this is all that is passed. If yyyy-MM-dd is passed we will manage this but convert to DSWS format.
-                            gDWESDate = IIf(Mid(parameter, 2).Length = 4, Mid(parameter, 2) + "-01-01", Mid(parameter, 2))
+                            sDWEEndDate = IIf(Mid(parameter, 2).Length = 4, Mid(parameter, 2) + "-01-01", Mid(parameter, 2))
                         End If
                     ElseIf parameter.IndexOf("@") = 0 Then
                         'Can be Date or Frequency which is used for all. Note this equals both EViews start date and end date.
                         If expFrequencies.Contains(parameter(parameter.Length - 1).ToString.ToUpper) Then
                             ' A date or frequency after '@' fills both range fields with the same
                             ' value.
-                            gDWEDate = Mid(parameter, 2, parameter.Length - 1)
+                            sDWEStartDate = Mid(parameter, 2, parameter.Length - 1)
                         ElseIf parameter.Contains("-") Then
                             Dim nDate As Date = Convert.ToDateTime(Mid(parameter, 2))
-                            gDWEDate = nDate.ToString("yyyy-MM-dd")
+                            sDWEStartDate = nDate.ToString("yyyy-MM-dd")
                         Else
                             'We will assume fyyyy where this is all that is passed. If yyyy-MM-dd is passed we will manage this but convert to DSWS format
-                            gDWEDate = IIf(Mid(parameter, 2).Length = 4, Mid(parameter, 2) + "-01-01", Mid(parameter, 2))
+                            sDWEStartDate = IIf(Mid(parameter, 2).Length = 4, Mid(parameter, 2) + "-01-01", Mid(parameter, 2))
                         End If
-                        gDWESDate = gDWEDate
+                        sDWEEndDate = sDWEStartDate
                     Else
                         'Check to see if this is a start or end date (for the whole expression) or a frequency plus date pairing
 
@@ -221,7 +221,7 @@ Public Class BrabeLorDatabase
                             Dim nCheck As Integer = 0
                             If (Integer.TryParse(nStringCheck, nCheck)) Then
                                 'Valid frequency so assign it else ignore unknown option
-                                gDWEDate = parameter
+                                sDWEStartDate = parameter
                             End If
                         ElseIf Date.TryParseExact(parameter, expDateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                             ' Check if it's a date format without a frequency:  Assume OK if it parses.
@@ -230,9 +230,9 @@ Public Class BrabeLorDatabase
                                 ' is parsed again in the current culture. Only the "yyyy" format
                                 ' has no dash, so "2015" becomes "2015-01-01".
                                 Dim nDate As Date = Convert.ToDateTime(parameter)
-                                gDWEDate = nDate.ToString("yyyy-MM-dd")
+                                sDWEStartDate = nDate.ToString("yyyy-MM-dd")
                             Else
-                                gDWEDate = IIf(parameter.Length = 4, parameter + "-01-01", "")
+                                sDWEStartDate = IIf(parameter.Length = 4, parameter + "-01-01", "")
                             End If
                         Else
                             'This is a duff parameter that is discarded.
@@ -247,15 +247,15 @@ Public Class BrabeLorDatabase
             ' Overrides win field by field over the incoming range. For example, destFreqInfo "M
             ' 2000-01-01 2020-12-31" with "X~Q~:2015" gives "Q 2000-01-01 2015-01-01". No field
             ' may contain a space, or the split below shifts the indexes.
-            gTimeseriesDataTypeRange = IIf(gDWEFrequency <> "", gDWEFrequency, gTimeSeriesDataRange(0)) & " " & IIf(gDWEDate <> "", gDWEDate, gTimeSeriesDataRange(1)) & " " & IIf(gDWESDate <> "", gDWESDate, gTimeSeriesDataRange(2))
-            gTimeSeriesDataRange = Split(gTimeseriesDataTypeRange, " ")
-            LogToFile(ROUTINE, "Applying incoming DWE override time series date settings: " & gTimeseriesDataTypeRange)
+            sTimeSeriesDataRange = IIf(sDWEFrequency <> "", sDWEFrequency, gTimeSeriesDataRange(0)) & " " & IIf(sDWEStartDate <> "", sDWEStartDate, gTimeSeriesDataRange(1)) & " " & IIf(sDWEEndDate <> "", sDWEEndDate, gTimeSeriesDataRange(2))
+            gTimeSeriesDataRange = Split(sTimeSeriesDataRange, " ")
+            LogToFile(ROUTINE, "Applying incoming DWE override time series date settings: " & sTimeSeriesDataRange)
         End If
 
         'This is important as it sets the static series string to be the one to  be used in calls out to DSWS
         gStaticSeries = objectId
         'If nothing passed set as the object is frequency independant.
-        gStaticDestFreqInfo = gTimeSeriesDataRange(0)
+        sRequestedFrequency = gTimeSeriesDataRange(0)
 
         'Parse time series request to see which frequency is requested, if any so we can request appropriate freqs from DSWS
         Select Case Left(gTimeSeriesDataRange(0), 1).ToUpper
@@ -318,7 +318,7 @@ Public Class BrabeLorDatabase
         ' The end date comes from the last copied row, not the final array row.
         attribs(1, 0) = "end" : attribs(1, 1) = IIf(gTimeSeriesInfoArray(0, 0) = gNODATA, gTimeSeriesDataRange(2), gTimeSeriesInfoArray(UBound(gTimeSeriesInfoArray, 1) - 1, 0))
         attribs(2, 0) = "Freq" : attribs(2, 1) = IIf(gTimeSeriesReturnFrequency.ToUpper = "D", "D5", gTimeSeriesReturnFrequency.ToUpper)
-        LogToFile(ROUTINE, "Preview Error Issue: Frequency requested= " & gStaticDestFreqInfo & " Frequency Returned=" & attribs(2, 1).ToString)
+        LogToFile(ROUTINE, "Preview Error Issue: Frequency requested= " & sRequestedFrequency & " Frequency Returned=" & attribs(2, 1).ToString)
         attribs(3, 0) = "obs" : attribs(3, 1) = vals.length
         attribs(4, 0) = "display_name" : attribs(4, 1) = objectId
         attribs(5, 0) = "description" : attribs(5, 1) = gTimeSeriesDescription
